@@ -1,5 +1,5 @@
 using tordeTec;
-using dalviNoEntities;
+using velvovoSBSEntities;
 using System;
 using System.Collections.Generic;
 using System.ServiceModel;
