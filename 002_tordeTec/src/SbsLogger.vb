@@ -165,6 +165,9 @@ Public Class SbsLogger
     ''' <remarks></remarks>
     Public Sub WriteEntryEx(message As String, tipo As LogEntryType, identificador As Long, escreve As Boolean)
         If Not escreve Then Exit Sub
+        ' The origem is the source; LogEntryType's values are EventLogEntryType's.
+        If Not EventLog.SourceExists(mOrigem) Then EventLog.CreateEventSource(mOrigem, "Application")
+        EventLog.WriteEntry(mOrigem, message, CType(tipo, EventLogEntryType), CInt(identificador))
     End Sub
 
     Public Sub WriteEntry(message As String, tipo As LogEntryType, identificador As Long, escreve As Boolean)
@@ -182,9 +185,34 @@ Public Class SbsLogger
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function ReadEntryById(Id As Long) As LogEntry
-        Dim res As LogEntry = Nothing
+        Dim res As New LogEntry
+        Dim dt As New DataTable
+        Dim sql As String = "SELECT [Id], [DataCriacao], [Tipo], [Mensagem], [Identificador], [Origem], [Utilizador] FROM SysLog WHERE [Id]=@Id"
+        Try
+            Using con As New SqlConnection(mConnstr)
+                Using da As New SqlDataAdapter(sql, con)
+                    da.SelectCommand.Parameters.AddWithValue("@Id", Id)
+                    da.Fill(dt)
+                End Using
+            End Using
+            ' Id = -1 tells the caller that no row has that Id.
+            If dt.Rows.Count = 0 Then res.Id = -1 Else FillEntry(res, dt.Rows(0))
+        Catch ex As Exception
+        End Try
         Return res
     End Function
+
+    Private Sub FillEntry(res As LogEntry, dr As DataRow)
+        res.Id = CLng(dr("Id"))
+        res.DataCriacao = CDate(dr("DataCriacao"))
+        res.Tipo = CInt(dr("Tipo"))
+        res.Message = CStr(dr("Mensagem"))
+        res.Identificador = CLng(dr("Identificador"))
+        res.Origem = CStr(dr("Origem"))
+        ' WriteEntry never writes NULL to Utilizador, so CStr holds for rows written
+        ' by this class. A NULL written elsewhere throws here and is caught by the caller.
+        res.Utilizador = CStr(dr("Utilizador"))
+    End Sub
 
     ''' <summary>
     ''' Retorna ultimo evento do log -1 se origem ou identificador não estiverem carregados, identificador = -1 para excluir
@@ -242,15 +270,7 @@ Public Class SbsLogger
                     res.Id = -1
                     Exit Try
                 Else
-                    res.Id = CLng(dt.Rows(0)("Id"))
-                    res.DataCriacao = CDate(dt.Rows(0)("DataCriacao"))
-                    res.Tipo = CInt(dt.Rows(0)("Tipo"))
-                    res.Message = CStr(dt.Rows(0)("Mensagem"))
-                    res.Identificador = CLng(dt.Rows(0)("Identificador"))
-                    res.Origem = CStr(dt.Rows(0)("Origem"))
-                    ' WriteEntry never writes NULL to Utilizador, so CStr holds for rows written
-                    ' by this class. A NULL written elsewhere throws here and is caught above.
-                    res.Utilizador = CStr(dt.Rows(0)("Utilizador"))
+                    FillEntry(res, dt.Rows(0))
                 End If
             End Using
         Catch ex As Exception
