@@ -210,14 +210,15 @@ List<string> Translate(string sql)
 long Rows(BinaryWriter w, SqliteDataReader reader)
 {
     var rows = new List<object[]>();
-    string[] decls = null;
+    var decls = new string[reader.FieldCount];
     while (reader.Read())
     {
-        // On a row an expression's type name is its value's, on none its declared one is all there is.
-        decls ??= Enumerable.Range(0, reader.FieldCount).Select(i => reader.GetDataTypeName(i).ToLowerInvariant()).ToArray();
         var row = new object[reader.FieldCount];
         reader.GetValues(row);
         rows.Add(row);
+        // The type name of a column with no declared type is that of the value under the reader.
+        for (int i = 0; i < row.Length; i++)
+            if (decls[i] == null && row[i] is not DBNull) decls[i] = reader.GetDataTypeName(i).ToLowerInvariant();
     }
     var infos = new byte[reader.FieldCount][];
     var writers = new Action<BinaryWriter, object>[reader.FieldCount];
@@ -225,7 +226,7 @@ long Rows(BinaryWriter w, SqliteDataReader reader)
     w.Write((ushort)reader.FieldCount);
     for (int i = 0; i < reader.FieldCount; i++)
     {
-        (infos[i], writers[i]) = Column(decls?[i] ?? reader.GetDataTypeName(i).ToLowerInvariant(), rows.Select(row => row[i]).Where(v => v is not DBNull).ToList());
+        (infos[i], writers[i]) = Column(decls[i] ?? reader.GetDataTypeName(i).ToLowerInvariant(), rows.Select(row => row[i]).Where(v => v is not DBNull).ToList());
         w.Write(0);
         w.Write((ushort)1);
         w.Write(infos[i]);
