@@ -18,7 +18,7 @@ var culture = CultureInfo.InvariantCulture;
 byte[] collation = [0x09, 0x04, 0xD0, 0x00, 0x34];
 // PRELOGIN answer: VERSION 11.0, ENCRYPTION not supported, INSTOPT 0, MARS off.
 byte[] preLogin = [0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 1, 0xFF, 11, 0, 0x0C, 0x38, 0, 0, 2, 0, 0];
-// T-SQL that SQLite words otherwise; SELECT TOP and rowversion columns are handled in Translate.
+// T-SQL that SQLite spells otherwise; SELECT TOP and rowversion columns are handled in Translate.
 (string, string)[] rules =
 [
     (@"\[dbo\]\.|\bdbo\.", ""),
