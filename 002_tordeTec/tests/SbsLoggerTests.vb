@@ -23,8 +23,12 @@ Public Class SbsLoggerTests
         Return dt.Rows.Cast(Of DataRow).Select(Function(r) String.Format("{0}:{1}:{2}", r("Mensagem"), r("Tipo"), r("Identificador"))).ToArray()
     End Function
 
+    Private Shared Function Ids(dt As DataTable) As Long()
+        Return dt.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Id"))).ToArray()
+    End Function
+
     Private Function HistIds() As Long()
-        Return Query("SELECT Id FROM SysLogHist WHERE Origem = @Origem ORDER BY Id").Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Id"))).ToArray()
+        Return Ids(Query("SELECT Id FROM SysLogHist WHERE Origem = @Origem ORDER BY Id"))
     End Function
 
     <Fact>
@@ -138,10 +142,10 @@ Public Class SbsLoggerTests
         For Each message In {"um", "dois", "tres"}
             logger.WriteEntry(message)
         Next
-        Dim ids = logger.ReadEntrys(0, origem, -1, 0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Id"))).ToArray()
+        Dim written = Ids(logger.ReadEntrys(0, origem, -1, 0))
 
         Assert.True(logger.MoveTopEntrysToHist(2))
-        Assert.Equal(ids.Take(2), HistIds())
+        Assert.Equal(written.Take(2), HistIds())
         Assert.Equal({"tres:4:1"}, Texts(logger.ReadEntrys(0, origem, -1, 0)))
     End Sub
 
@@ -149,13 +153,13 @@ Public Class SbsLoggerTests
     Public Sub MoveAllEntrysToHistEmptiesTheLogKeepingTheIds()
         logger.WriteEntry("um")
         logger.WriteEntry("dois")
-        Dim ids = logger.ReadEntrys(0, origem, -1, 0).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("Id"))).ToArray()
+        Dim written = Ids(logger.ReadEntrys(0, origem, -1, 0))
 
         Assert.Equal(EnumResultType.Ok, logger.MoveAllEntrysToHist().Type)
         Assert.Equal(0, logger.NumEntrys())
-        Assert.Equal(ids, HistIds())
+        Assert.Equal(written, HistIds())
         logger.WriteEntry("tres")
-        Assert.True(logger.ReadEntryLast(origem, -1).Id > ids.Last())
+        Assert.True(logger.ReadEntryLast(origem, -1).Id > written.Last())
     End Sub
 
     <Fact>

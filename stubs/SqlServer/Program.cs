@@ -163,6 +163,7 @@ object Value(BinaryReader r)
 void Execute(BinaryWriter w, string sql, IEnumerable<(string, object)> parameters, bool rpc)
 {
     int status = 0;
+    byte done = (byte)(rpc ? 0xFF : 0xFD);
     lock (db)
         try
         {
@@ -171,9 +172,9 @@ void Execute(BinaryWriter w, string sql, IEnumerable<(string, object)> parameter
                 using var cmd = new SqliteCommand(statement, db);
                 foreach (var (name, value) in parameters) cmd.Parameters.AddWithValue(name, value);
                 using var reader = cmd.ExecuteReader();
-                if (reader.FieldCount > 0) Done(w, (byte)(rpc ? 0xFF : 0xFD), 0x11, 0xC1, Rows(w, reader));
-                else if (Regex.IsMatch(statement, @"^\s*(INSERT|UPDATE|DELETE)\b", RegexOptions.IgnoreCase)) Done(w, (byte)(rpc ? 0xFF : 0xFD), 0x11, 0, reader.RecordsAffected);
-                else Done(w, (byte)(rpc ? 0xFF : 0xFD), 0x01, 0, 0);
+                if (reader.FieldCount > 0) Done(w, done, 0x11, 0xC1, Rows(w, reader));
+                else if (Regex.IsMatch(statement, @"^\s*(INSERT|UPDATE|DELETE)\b", RegexOptions.IgnoreCase)) Done(w, done, 0x11, 0, reader.RecordsAffected);
+                else Done(w, done, 0x01, 0, 0);
             }
         }
         catch (Exception e)
