@@ -125,7 +125,7 @@ Public Class SbsLogger
         sql &= "     ( " & vbCrLf
         ' The timestamp comes from the local clock of the calling machine and is truncated to
         ' whole seconds.
-        sql &= "          '" & Format(System.DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "' " & vbCrLf
+        sql &= "          '" & Format(System.DateTime.Now, "yyyy-MM-ddTHH:mm:ss") & "' " & vbCrLf
         sql &= "         ," & CInt(tipo) & "  " & vbCrLf                   'Tipo
         sql &= "         ,@Mensagem  " & vbCrLf                            'Mensagem
         ' Identificador is an int column while this argument is Long, so a value outside the int
@@ -563,13 +563,13 @@ Public Class SbsLogger
         Dim sql As String = String.Empty
         Try
             sql &= "INSERT INTO	[SysLogHist] " & vbCrLf
-            ' Ordering by Id copies the NumElements oldest entries by insertion order.
+            ' Both statements order by Id, so the NumElements oldest entries are copied and then deleted.
             sql &= "     SELECT      TOP ( " & NumElements & ") *  " & vbCrLf
             sql &= "     FROM        [SysLog]  " & vbCrLf
             sql &= "     ORDER BY    SysLog.Id  " & vbCrLf
             sql &= ";" & vbCrLf
-            sql &= " DELETE  TOP ( " & NumElements & ")  " & vbCrLf
-            sql &= "     FROM        [SysLog]  " & vbCrLf
+            sql &= " DELETE  FROM [SysLog] WHERE Id IN (SELECT TOP ( " & NumElements & ") Id  " & vbCrLf
+            sql &= "     FROM        [SysLog]  ORDER BY Id)  " & vbCrLf
             Using cnn As New SqlConnection(mConnstr)
                 Using cmd As New SqlCommand(sql)
                     cmd.Connection = cnn

@@ -28,7 +28,6 @@ byte[] preLogin = [0, 0, 21, 0, 6, 1, 0, 27, 0, 1, 2, 0, 28, 0, 1, 4, 0, 29, 0, 
     (@"\bWITH\s*\([^)]*\)|\bON\s+\[PRIMARY\]", ""),
     (@"CONVERT\s*\(\s*DATETIME\s*,\s*('[^']*')\s*,\s*\d+\s*\)", "$1"),
     (@"INFORMATION_SCHEMA\.TABLES", "(SELECT NULL AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, name AS TABLE_NAME, 'BASE TABLE' AS TABLE_TYPE FROM sqlite_master WHERE type = 'table')"),
-    (@"DELETE\s+TOP\s*\(\s*([^)\s]+)\s*\)\s*FROM\s+(\S+)", "DELETE FROM $2 WHERE rowid IN (SELECT rowid FROM $2 ORDER BY rowid LIMIT $1)"),
 ];
 
 var db = new SqliteConnection("Data Source=" + file);
@@ -194,7 +193,16 @@ List<string> Translate(string sql)
         var s = part;
         foreach (var (pattern, replacement) in rules) s = Regex.Replace(s, pattern, replacement, RegexOptions.IgnoreCase);
         var top = Regex.Match(s, @"\bSELECT\s+TOP\s*(?:\(\s*([^)\s]+)\s*\)|(\d+))", RegexOptions.IgnoreCase);
-        if (top.Success) s = s.Remove(top.Index, top.Length).Insert(top.Index, "SELECT ").TrimEnd() + " LIMIT " + top.Groups[1].Value + top.Groups[2].Value;
+        if (top.Success)
+        {
+            // LIMIT closes the SELECT: at the end of the statement, or of the subquery that the SELECT opens.
+            var (from, end) = (top.Index + top.Length, s.Length);
+            if (Regex.IsMatch(s[..top.Index], @"\(\s*$"))
+                for (int i = from, depth = 0; i < s.Length; i++)
+                    if (s[i] == '(') depth++;
+                    else if (s[i] == ')' && depth-- == 0) { end = i; break; }
+            s = s[..top.Index] + "SELECT " + s[from..end].TrimEnd() + " LIMIT " + top.Groups[1].Value + top.Groups[2].Value + s[end..];
+        }
         if (s.Trim() != "") result.Add(s);
         // A rowversion column takes a new value, greater than every earlier one, at each insert and update.
         var rv = Regex.Match(s, @"CREATE\s+TABLE\s+\[?(\w+)\]?[\s\S]*?\[?(\w+)\]?\s+\[?(rowversion|timestamp)\b", RegexOptions.IgnoreCase);
