@@ -222,7 +222,6 @@ Public Class SbsLogger
     Public Function ReadEntryLast(Origem As String, identificador As Long) As LogEntry
         Dim res As New LogEntry
         Dim sqlWhere As String = String.Empty
-        Dim sqlOrderBy As String = String.Empty
 
         Dim Where As String = String.Empty  'Clausula WHERE
         Dim CondOrigem As String = String.Empty  'Clausula WHERE Origem
@@ -289,7 +288,6 @@ Public Class SbsLogger
     Public Function ExistEntryErrors(from As Long, Origem As String) As Boolean
         Dim res As Boolean = False
         Dim sqlWhere As String = String.Empty
-        Dim sqlOrderBy As String = String.Empty
 
         Dim Where As String = String.Empty  'Clausula WHERE
         Dim CondOrigem As String = String.Empty  'Clausula WHERE Origem
