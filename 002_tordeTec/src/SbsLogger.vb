@@ -221,7 +221,7 @@ Public Class SbsLogger
     ''' <remarks></remarks>
     Public Function ReadEntryLast(Origem As String, identificador As Long) As LogEntry
         Dim res As New LogEntry
-        Dim sqlWhere As String = String.Empty
+        Dim sql As String = String.Empty
 
         Dim Where As String = String.Empty  'Clausula WHERE
         Dim CondOrigem As String = String.Empty  'Clausula WHERE Origem
@@ -245,19 +245,19 @@ Public Class SbsLogger
             Where = "WHERE   " & CondIdent
         End If
 
-        sqlWhere &= ""
-        sqlWhere &= "SELECT TOP 1  [Id], [DataCriacao], [Tipo], [Mensagem], [Identificador], [Origem], [Utilizador]  " & vbCrLf
-        sqlWhere &= "FROM     SysLog  " & vbCrLf
-        sqlWhere &= Where & vbCrLf
+        sql &= ""
+        sql &= "SELECT TOP 1  [Id], [DataCriacao], [Tipo], [Mensagem], [Identificador], [Origem], [Utilizador]  " & vbCrLf
+        sql &= "FROM     SysLog  " & vbCrLf
+        sql &= Where & vbCrLf
         ' Ordering by Id descending returns the most recently inserted row, which is not
         ' necessarily the latest DataCriacao.
-        sqlWhere &= "ORDER BY [Id] DESC  " & vbCrLf
+        sql &= "ORDER BY [Id] DESC  " & vbCrLf
 
         Try
             dt = New DataTable
             Using con As New SqlConnection(mConnstr)
                 con.Open()
-                Using da As New SqlDataAdapter(sqlWhere, con)
+                Using da As New SqlDataAdapter(sql, con)
                     ' The parameter is added only when the WHERE clause references @Origem.
                     If CondOrigem <> "" Then da.SelectCommand.Parameters.AddWithValue("@Origem", Origem)
                     da.Fill(dt)
@@ -287,7 +287,7 @@ Public Class SbsLogger
     ''' <remarks></remarks>
     Public Function ExistEntryErrors(from As Long, Origem As String) As Boolean
         Dim res As Boolean = False
-        Dim sqlWhere As String = String.Empty
+        Dim sql As String = String.Empty
 
         Dim Where As String = String.Empty  'Clausula WHERE
         Dim CondOrigem As String = String.Empty  'Clausula WHERE Origem
@@ -309,16 +309,16 @@ Public Class SbsLogger
             Where = "WHERE   " & CondFrom & " AND Tipo = 1 "
         End If
 
-        sqlWhere &= ""
-        sqlWhere &= "SELECT	COUNT([Id])  " & vbCrLf
-        sqlWhere &= "FROM     SysLog  " & vbCrLf
-        sqlWhere &= Where & vbCrLf
+        sql &= ""
+        sql &= "SELECT	COUNT([Id])  " & vbCrLf
+        sql &= "FROM     SysLog  " & vbCrLf
+        sql &= Where & vbCrLf
 
         Try
             dt = New DataTable
             Using con As New SqlConnection(mConnstr)
                 con.Open()
-                Using da As New SqlDataAdapter(sqlWhere, con)
+                Using da As New SqlDataAdapter(sql, con)
                     If CondOrigem <> "" Then da.SelectCommand.Parameters.AddWithValue("@Origem", Origem)
                     da.Fill(dt)
                 End Using
